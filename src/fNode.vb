@@ -308,7 +308,7 @@ Public Class fNode
 #Region "Track"
     Private Async Function SiteCalls(ClientCode As String, APIKey As String, SecretKey As String, IDKey As Double) As Task
         Try
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/registry/site/list?clientId=" & ClientCode)
@@ -470,7 +470,7 @@ Public Class fNode
     Private Async Function DeviceCalls(ClientCode As String, APIKey As String, SecretKey As String, IDKey As Double) As Task
         Dim ApiReceived As String = ""
         Try
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/registry/device/list?clientId=" & ClientCode)
@@ -545,7 +545,7 @@ Public Class fNode
 
     Private Async Function RouteCalls(ClientCode As String, APIKey As String, SecretKey As String, IDKey As Double) As Task
         Try
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/registry/route/list?clientId=" & ClientCode)
@@ -679,7 +679,7 @@ Public Class fNode
             ExecuteCommand("Update API SET CycleStarted = GETDATE() WHERE IDKey = " & IDKey)
             Application.DoEvents()
 
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/report/patrol?eventRangeStart=" & BacklogStart & "&eventRangeEnd=" & BacklogEnd & "&clientId=" & ClientCode)
@@ -888,7 +888,7 @@ Public Class fNode
 
     Private Async Function TagCalls(ClientCode As String, APIKey As String, SecretKey As String, IDKey As Double) As Task
         Try
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/registry/tag/list?clientId=" & ClientCode)
@@ -978,7 +978,7 @@ Public Class fNode
                 APIEvent = "READ,TAG_COMPLETED"
             End If
             ExecuteCommand("Update API SET CycleStarted = GETDATE() WHERE IDKey = " & IDKey)
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/report/eventAlarm?eventRangeStart=" & BacklogStart & "&eventRangeEnd=" & BacklogEnd & "&clientId=" & ClientCode & "&sourceNames=" & APIEvent)
@@ -1254,7 +1254,7 @@ Public Class fNode
                                             Dim DateM As String = Microsoft.VisualBasic.Left(DateArray, 2)
                                             Dim DateD As String = Microsoft.VisualBasic.Right(DateArray, 2)
                                             D = DateY & "-" & DateM & "-" & DateD & " " & XArray(2).Split(".")(0)
-                                            D = DateAdd(DateInterval.Hour, 2, D)
+                                            D = DateAdd(DateInterval.Hour, 2, CDate(D))
                                         Catch ex As Exception
 
                                         End Try
@@ -1377,7 +1377,7 @@ Public Class fNode
             End If
             ExecuteCommand("Update API SET CycleStarted = GETDATE() WHERE IDKey = " & IDKey)
             Application.DoEvents()
-            Dim RestOptions As New RestClientOptions("https://api.app2.active-view.eu")
+            Dim RestOptions As New RestClientOptions(My.Settings.APIServer)
             RestOptions.MaxTimeout = 30000
             Dim Client As New RestClient(RestOptions)
             Dim Request As New RestRequest("/api/v1/api-proxy-service/api/report/eventAlarm?eventRangeStart=" & BacklogStart & "&eventRangeEnd=" & BacklogEnd & "&clientId=" & ClientCode & "&sourceNames=" & APIEvent)

@@ -1,0 +1,5 @@
+Module Program
+    Sub Main()
+        Application.Run(fNode)
+    End Sub
+End Module

@@ -3,6 +3,9 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports Mono.Data.Sqlite
 
+' One program at a time: each test waits on its program within bounds, on a machine of two cores.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ' Runs the built program as it starts, in a temporary working folder with a fresh ActiveCloud.db,
 ' its APIServer setting pointed at a loopback port.
 Public Class Node

@@ -1,7 +1,8 @@
 ' Stand-in for SiloService, the client of the company's database server, which can't be had here.
 ' It does the server's work in-process: it decrypts each message as the server does, runs its SQL on the SQLite file
 ' ActiveCloud.db in the working folder and answers encrypted, FetchRecords with the rows in ADO's XML persistence format.
-' The program's SQL is SQL Server's: only what SQLite lacks is bridged (TOP n, GETDATE, FORMAT, UPDATE ... FROM ... INNER JOIN).
+' The program's SQL is SQL Server's: only what SQLite lacks is bridged (TOP n, GETDATE, FORMAT, UPDATE ... FROM ... INNER JOIN),
+' and dates that SQLite keeps as the program wrote them are read back as dates, as SQL Server's datetime columns give them.
 Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
@@ -59,8 +60,7 @@ Namespace SiloService
             Do While Reader.Read()
                 Dim Record As New XElement(Z + "row")
                 For Column As Integer = 0 To Reader.FieldCount - 1
-                    Dim Value As Object = Reader.GetValue(Column)
-                    If TypeOf Value Is Date Then Value = CDate(Value).ToString("s")
+                    Dim Value As Object = If(Reader.GetFieldType(Column) Is GetType(Date) AndAlso Not Reader.IsDBNull(Column), CDate(Reader.GetString(Column)).ToString("s"), Reader.GetValue(Column))
                     If Not IsDBNull(Value) Then Record.Add(New XAttribute("c" & Column, Convert.ToString(Value, Globalization.CultureInfo.InvariantCulture)))
                 Next
                 Data.Add(Record)

@@ -9,6 +9,7 @@ Public Class fNode
     Private DoTags As Integer = 0
     Private Startup As Boolean = True
     Private PatrolRoutine As Boolean = True
+    Private Routine As String = "EVENTS"
     Private drag As Boolean
     Private mousex As Integer
     Private mousey As Integer
@@ -24,6 +25,7 @@ Public Class fNode
                         Dim BatchData() As String = Argument.Split(";")
                         Batch = BatchData(0)
                         DoTags = BatchData(1)
+                        If BatchData.Length > 2 Then Routine = BatchData(2)
                     End If
                 Next
             End If
@@ -33,7 +35,7 @@ Public Class fNode
         End Try
 
         Try
-            Dim TagStatus As String = "EVENTS"
+            Dim TagStatus As String = Routine
 
             Me.Text = "ActiveTrack|Telemetry engine " & Batch & " (" & TagStatus & ")"
             Me.lTitle.Text = "ActiveTrack|Telemetry engine " & Batch & " (" & TagStatus & ")"
@@ -77,7 +79,19 @@ Public Class fNode
                 Dim Backlog As Integer = -1
                 If Startup = True Then Backlog = -12
                 Dim APICall As Date = Now
-                Dim EventTask As Task = EventData(ClientClientCode, ClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                Dim EventTask As Task
+                Select Case Routine
+                    Case "ALARMS" : EventTask = APICallV1Async(ClientClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                    Case "PATROLS" : EventTask = PatrolData(ClientClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                    Case "SITES" : EventTask = SiteCalls(ClientClientCode, APIKey, SecretKey, IDKey)
+                    Case "DEVICES" : EventTask = DeviceCalls(ClientClientCode, APIKey, SecretKey, IDKey)
+                    Case "ROUTES" : EventTask = RouteCalls(ClientClientCode, APIKey, SecretKey, IDKey)
+                    Case "TAGS" : EventTask = TagCalls(ClientClientCode, APIKey, SecretKey, IDKey)
+                    Case "TAKEON"
+                        FixTakeonSites()
+                        FixTakeonDevices()
+                    Case Else : EventTask = EventData(ClientClientCode, ClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                End Select
             Else
                 ExecuteCommand("Update API SET  TelemetryReady = 1, TelemetryDone = 0 WHERE Batch = " & Batch)
                 Feedback("************************************************")
@@ -955,6 +969,7 @@ Public Class fNode
         Catch ex As Exception
             Feedback(ex.Message)
         End Try
+        CallRoutine()
     End Function
 
     Private Async Function APICallV1Async(ClientCode As String, LastAPICall As Date, APIKey As String, SecretKey As String, IDKey As Double, Backlog As Integer) As Task
@@ -1209,7 +1224,7 @@ Public Class fNode
                                     ExtractedClientID = RetrieveValue("Clients", "ID", "IDClient", APISiteID)
                                     If ExtractedClientID > 0 Then
                                         ExecuteCommand("Insert Into Sites (IDClient, Site, [Site id]) Values (" & ExtractedClientID & ", '" & CleanString(MyName, False, False, False) & "', '" & CleanString(MyID, False, False, False) & "')")
-                                        LocalSiteID = RetrieveValue("Sites", "Site", "[Site id]", MyID)
+                                        LocalSiteID = RetrieveValue("Sites", "[Site id]", "IDSite", MyID)
 
                                     End If
                                 End If
@@ -1350,7 +1365,6 @@ Public Class fNode
             ExecuteCommand("Update API SET TelemetryDone = 0, CycleEnded = GETDATE() WHERE IDKey = " & IDKey)
 
         End Try
-        CallRoutine()
     End Function
 
     Private Async Function EventData(ClientCode As String, APIName As String, LastAPICall As Date, APIKey As String, SecretKey As String, IDKey As Double, Backlog As Integer) As Task

@@ -8,7 +8,7 @@ Module FunctionBAS
     Public RequestedPage As String = "Login" 'Class level variables
     Public IDPerson As Double = 2
     Public conSQL As New ADODB.Connection
-    Public ConnectionString As String = "Provider=SQLOLEDB.1;Password=<password>;Persist Security Info=True;User ID=sa;Initial Catalog=ActiveCloud;Data Source=203.0.113.10\NEXUS"
+    Public ConnectionString As String = My.Settings.ConnectionString
     Function ConnectServer() As Boolean 'Do not change this
         Dim bDone As Boolean = False
         Try
@@ -24,13 +24,13 @@ Module FunctionBAS
         Dim sFinal As String = ""
         Dim Original As String = SQL
         Try
-            SQL = EncryptTripleDES(SQL, "<encryption-key>") 'Every message to the server must be encrypted.
+            SQL = EncryptTripleDES(SQL, My.Settings.EncryptionKey) 'Every message to the server must be encrypted.
             MF.Timeout = 600000 'Ten minutes, there is a large query out there.
             sFinal = MF.FetchRecords(SQL) 'Send this string to the server... It is a reference to a silo service
             If sFinal = "" Then
                 Return rsA 'If you get a blank string back, then exit.
             End If
-            sFinal = DecryptTripleDES(sFinal, "<encryption-key>")
+            sFinal = DecryptTripleDES(sFinal, My.Settings.EncryptionKey)
             rsA = RecordsetFromXMLString(sFinal)
         Catch ex As Exception
             sFinal = sFinal
@@ -80,9 +80,9 @@ Module FunctionBAS
         Dim Original As String = SQL
         Try
             SQL = SQL.Replace("NaN", "0") 'Make sure NaN is not in the SQL statement
-            SQL = EncryptTripleDES(SQL, "<encryption-key>") 'Encrypt the sql statement to send
+            SQL = EncryptTripleDES(SQL, My.Settings.EncryptionKey) 'Encrypt the sql statement to send
             Dim sResult As String = MF.ExecuteCommand(SQL) 'Send the command to the server
-            sResult = DecryptTripleDES(sResult, "<encryption-key>") 'The server will encrypt the data that it replies back to us
+            sResult = DecryptTripleDES(sResult, My.Settings.EncryptionKey) 'The server will encrypt the data that it replies back to us
             sResponse = sResult 'The server sends back OK or NOT OK
             If sResult <> "OK" Then
                 If sResult.ToUpper.Contains("DUPLICATE") = False Then

@@ -8,7 +8,7 @@ Imports Mono.Data.Sqlite
 
 Namespace SiloService
     Public Class SiloFunctions
-        Private Const Key As String = "<encryption-key>"
+        Private ReadOnly Key As String = My.Settings.EncryptionKey 'The server's key, that the program shares: here from the same setting
         Public Property Timeout As Integer = 30000
 
         Shared Sub New()

@@ -28,6 +28,20 @@ Namespace My
                 Return CType(Me("APIServer"), String)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute()>
+        Public ReadOnly Property EncryptionKey() As String
+            Get
+                Return CType(Me("EncryptionKey"), String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute()>
+        Public ReadOnly Property ConnectionString() As String
+            Get
+                Return CType(Me("ConnectionString"), String)
+            End Get
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),

@@ -62,7 +62,7 @@ Module FunctionBAS
         ObjDESProvider.Mode = CipherMode.ECB
 
         Dim ObjEncryptor As ICryptoTransform = ObjDESProvider.CreateEncryptor()
-        Dim buff() As Byte = ASCIIEncoding.ASCII.GetBytes(sIn)
+        Dim buff() As Byte = UTF8Encoding.UTF8.GetBytes(sIn)
         EncryptTripleDES = Convert.ToBase64String(ObjEncryptor.TransformFinalBlock(buff, 0, buff.Length))
     End Function
     Function DecryptTripleDES(ByVal sOut As String, ByVal sKey As String) As String 'Changes back on the client
@@ -73,7 +73,7 @@ Module FunctionBAS
 
         Dim ObjDecryptor As ICryptoTransform = ObjDESProvider.CreateDecryptor()
         Dim buffer() As Byte = Convert.FromBase64String(sOut)
-        DecryptTripleDES = ASCIIEncoding.ASCII.GetString(ObjDecryptor.TransformFinalBlock(buffer, 0, buffer.Length))
+        DecryptTripleDES = UTF8Encoding.UTF8.GetString(ObjDecryptor.TransformFinalBlock(buffer, 0, buffer.Length))
     End Function
     Function ExecuteCommand(SQL As String) As String
         Dim sResponse As String = ""

@@ -71,11 +71,11 @@ Public Class RoutinesTests
     Public Sub SitesRegisterClientsSitesAndTheirDevices()
         Using Program As New Node(Row & "INSERT INTO Tenants (ID) VALUES ('100');", Cloud("sites",
             "{`companyId`: `C1`, `companyName`: `Client's one`, `id`: `S1`, `name`: `Head office`, `address`: {`buildingNumber`: `1`, `buildingName`: `Tower`, `street`: `Main Rd`, `city`: `Durban`}, `deviceData`: {`id`: `601`, `name`: `Unit`, `sn`: `SN61`}}, " &
-            "{`companyId`: `C1`, `companyName`: `Client's one`, `id`: `S2`, `name`: `Depot`, `address`: {`buildingNumber`: ``, `buildingName`: ``, `street`: `Dock Rd`, `city`: `Durban`}}"))
+            "{`companyId`: `C1`, `companyName`: `Client's one`, `id`: `S2`, `name`: `Dépôt`, `address`: {`buildingNumber`: ``, `buildingName`: ``, `street`: `Dock Rd`, `city`: `Durban`}}"))
             Program.Start("B=1;0;SITES")
             Program.WaitFor("1 601 at-SN61 SN61", "SELECT group_concat(IDSite || ' ' || [Device id] || ' ' || ID || ' ' || Serial, '|') FROM Assets")
             Assert.Equal("1 1 Client's one C1", Program.Scalar("SELECT group_concat(IDClient || ' ' || IDTenant || ' ' || Client || ' ' || ID, '|') FROM Clients"))
-            Assert.Equal("1 Head office S1 Tower, 1, Main Rd, Durban,|1 Depot S2 Dock Rd, Durban,", Program.Scalar("SELECT group_concat(IDClient || ' ' || Site || ' ' || [Site id] || ' ' || Address, '|') FROM Sites"))
+            Assert.Equal("1 Head office S1 Tower, 1, Main Rd, Durban,|1 Dépôt S2 Dock Rd, Durban,", Program.Scalar("SELECT group_concat(IDClient || ' ' || Site || ' ' || [Site id] || ' ' || Address, '|') FROM Sites"))
         End Using
     End Sub
 

@@ -732,7 +732,7 @@ Public Class fNode
                     ExecuteCommand("Update API SET TelemetryDone = 0, CycleEnded = GETDATE(), APIReturned = GETDATE() WHERE IDKey = " & IDKey)
                 End If
             End If
-            ExecuteCommand("Update API SET LastAPICall = '" & Format(OriginalCall, "yyyy-MM-dd HH:mm:ss") & "', LastResponse = '" & ResponseToSave & "' WHERE ClientCode = '" & ClientCode & "'")
+            ExecuteCommand("Update API SET LastAPICall = '" & Format(OriginalCall, "yyyy-MM-dd HH:mm:ss") & "', LastResponse = '" & SqlText(ResponseToSave) & "' WHERE ClientCode = '" & ClientCode & "'")
             Dim EventCount As Integer = 0
             Dim PatrolCount As Integer = 0
             If AllOkay = True Then
@@ -1032,7 +1032,7 @@ Public Class fNode
                     ExecuteCommand("Update API SET TelemetryDone = 0, CycleEnded = GETDATE(), APIReturned = GETDATE() WHERE IDKey = " & IDKey)
                 End If
             End If
-            ExecuteCommand("Update API SET LastAPICall = '" & Format(APICall, "yyyy-MM-dd HH:mm:ss") & "', LastResponse = '" & ResponseToSave & "' WHERE ClientCode = '" & ClientCode & "'")
+            ExecuteCommand("Update API SET LastAPICall = '" & Format(APICall, "yyyy-MM-dd HH:mm:ss") & "', LastResponse = '" & SqlText(ResponseToSave) & "' WHERE ClientCode = '" & ClientCode & "'")
             If AllOkay = True Then
                 ExecuteCommand("Update API SET APIReturned = GETDATE() WHERE IDKey = " & IDKey)
                 ExecuteCommand("Update API SET LastAPIData = '" & Format(APICall, "yyyy-MM-dd HH:mm:ss") & "' WHERE ClientCode = '" & ClientCode & "'")
@@ -1430,7 +1430,7 @@ Public Class fNode
                     ExecuteCommand("Update API SET TelemetryDone = 0, CycleEnded = GETDATE(), APIReturned = GETDATE() WHERE IDKey = " & IDKey)
                 End If
             End If
-            ExecuteCommand("Update API SET LastAPICall = '" & Format(StartRecord, "yyyy-MM-dd HH:mm:ss") & "', LastResponse = '" & ResponseToSave & "' WHERE ClientCode = '" & ClientCode & "'")
+            ExecuteCommand("Update API SET LastAPICall = '" & Format(StartRecord, "yyyy-MM-dd HH:mm:ss") & "', LastResponse = '" & SqlText(ResponseToSave) & "' WHERE ClientCode = '" & ClientCode & "'")
             Dim PacketCount As Integer = 0
             If AllOkay = True Then
                 ExecuteCommand("Update API SET APIReturned = GETDATE() WHERE IDKey = " & IDKey)

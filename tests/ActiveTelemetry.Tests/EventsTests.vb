@@ -49,6 +49,15 @@ Public Class EventsTests
     End Sub
 
     <Fact>
+    Public Sub AnAnswerThatTellsOfAnErrorIsRecordedWhole()
+        Dim Events As String = Client("{""eventId"": ""e1"", ""deviceEventType"": ""TEST"", ""creationTime"": """ & CloudTime() & """, ""deviceData"": {""id"": ""501"", ""sn"": ""SN1"", ""status"": ""Error: can't read the sensor""}}")
+        Using Program As New Node(Rows & "(1, 'Acme', '100', 'k', 's', '2026-01-01 00:00:00', 1);", Events)
+            Program.Start("B=1;0")
+            Program.WaitFor("1", "SELECT LastResponse LIKE '[{%Error: can''t read the sensor%' FROM API")
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NothingInTheWindowIsRecordedAsNoData()
         Dim Events As String = Client("{""eventId"": ""e1"", ""deviceEventType"": ""TEST"", ""creationTime"": """ & CloudTime(120) & """, ""deviceData"": {""id"": ""501"", ""sn"": ""SN1""}}")
         Using Program As New Node(Rows & "(1, 'Acme', '100', 'k', 's', '2026-01-01 00:00:00', 1);INSERT INTO Assets (IDSite, Asset, [Device id], Serial) VALUES (1, 'Guard''s phone', '501', 'SN1');", Events)

@@ -97,7 +97,7 @@ Public Class fNode
                 Feedback("************************************************")
                 Feedback("BATCH RESET")
                 Feedback("************************************************")
-                CallRoutine()
+                If RetrieveValue("API", "Batch", "IDKey", Batch) > 0 Then CallRoutine() 'A batch with no rows stays idle
                 Startup = False
             End If
             APIRS.Close()

@@ -40,9 +40,10 @@ Public Class Node
         File.WriteAllText(Config, File.ReadAllText(Config).Replace("https://api.app2.active-view.eu", "http://127.0.0.1:" & Port))
     End Sub
 
-    Public Sub Start(Argument As String)
+    Public Function Start(Argument As String) As Process
         Run("ActiveTelemetry.exe """ & Argument & """")
-    End Sub
+        Return Processes.Last()
+    End Function
 
     Private Sub Run(Arguments As String)
         Processes.Add(Process.Start(New ProcessStartInfo("mono", Arguments) With {.WorkingDirectory = Folder, .UseShellExecute = False}))

@@ -253,6 +253,7 @@ Public Class fNode
             Dim RS As ADODB.Recordset = RecordsetCreator("Select * FROM EventTypes WHERE EventType = '" & CleanString(EventType, False, False, False) & "'")
             If RS.EOF = True Then
                 ExecuteCommand("Insert Into EventTypes (EventType, BaseType) Values ('" & SqlText(EventType) & "', '" & SqlText(EventType.Replace("_", " ")) & "')")
+                RS.Close()
                 RS = RecordsetCreator("Select * FROM EventTypes WHERE EventType = '" & CleanString(EventType, False, False, False) & "'")
             End If
             ThisType.IDEventType = RS.Fields("IDEventType").Value
@@ -260,6 +261,7 @@ Public Class fNode
             If RS.Fields("Alert").Value = True And RS.Fields("IDAlertType").Value = 0 Then
                 Dim IDAlertType As Double = RetrieveValueWithInput("AlertType", "AlertType", "IDAlertType", RS.Fields("BaseType").Value)
                 ExecuteCommand("Update EventTypes SET IDAlertType = " & IDAlertType & " WHERE IDEventType = " & ThisType.IDEventType)
+                ThisType.IDAlertType = IDAlertType
             End If
             RS.Close()
 
@@ -1072,8 +1074,8 @@ Public Class fNode
                             RecordCreationDate = CreationDate
                             RecordCreationDate = DateAdd(DateInterval.Hour, 2, RecordCreationDate)
 
-                            CreationReceived = CreationDate.Replace("T", " ")
-                            CreationReceived = CreationDate.Replace("Z", "")
+                            CreationReceived = If(CreationReceived, CreationDate).Replace("T", " ")
+                            CreationReceived = CreationReceived.Replace("Z", "")
                             RecordReceivedDate = CreationReceived
                             RecordReceivedDate = DateAdd(DateInterval.Hour, 2, RecordReceivedDate)
                             EventType = ""
@@ -1200,7 +1202,7 @@ Public Class fNode
                             End Try
                             If LocalSiteID = 0 Then
                                 If MyName <> "" Then
-                                    LocalSiteID = RetrieveValue("Sites", "Site", "[Site id]", MyID)
+                                    LocalSiteID = RetrieveValue("Sites", "Site", "IDSite", MyName)
                                     If LocalSiteID > 0 Then LocalSiteID = LocalSiteID
 
                                 End If
@@ -1285,7 +1287,7 @@ Public Class fNode
                                     ExecuteCommand("Update Assets SET Heartbeat = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "' WHERE IDAsset = " & AssetID)
                                 End If
 
-                                If EventType = "READ" Or EventType = "TAG COMPLETED" Then
+                                If EventType = "READ" Or EventType = "TAG_COMPLETED" Then
                                     If SiteID = 0 Then
                                         If STagname = "" Then STagname = TagRFID
                                         ExecuteCommand("Insert Into SiteTags (IDSite, ID, TagName) Values (" & LocalSiteID & ", '" & SqlText(TagRFID) & "', '" & CleanString(STagname, False, False, False) & "')")
@@ -1475,8 +1477,8 @@ Public Class fNode
                             CreationDate = CreationDate.Replace("Z", "")
                             RecordCreationDate = CreationDate
                             RecordCreationDate = DateAdd(DateInterval.Hour, 2, RecordCreationDate)
-                            CreationReceived = CreationDate.Replace("T", " ")
-                            CreationReceived = CreationDate.Replace("Z", "")
+                            CreationReceived = If(CreationReceived, CreationDate).Replace("T", " ")
+                            CreationReceived = CreationReceived.Replace("Z", "")
                             RecordReceivedDate = CreationReceived
                             RecordReceivedDate = DateAdd(DateInterval.Hour, 2, RecordReceivedDate)
                             EventType = ""

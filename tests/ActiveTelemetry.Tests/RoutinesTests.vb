@@ -16,10 +16,11 @@ Public Class RoutinesTests
 
     <Fact>
     Public Sub AlarmsStoreEventTypesAlertsPositionsAndUnknownSites()
-        Using Program As New Node(Row & "INSERT INTO Sites (IDClient, Site, [Site id]) VALUES (1, 'Main', '9'); INSERT INTO Clients (Client, ID) VALUES ('Acme', 'C1');" &
+        Dim Alerted As Date = Now.AddHours(-20) 'In the first call's window alone, which reaches back from LastAPICall, a day ago
+        Using Program As New Node(Row & "UPDATE API SET LastAPICall = datetime(LastAPICall, '-1 day'); INSERT INTO Sites (IDClient, Site, [Site id]) VALUES (1, 'Main', '9'); INSERT INTO Clients (Client, ID) VALUES ('Acme', 'C1');" &
                                   "INSERT INTO Assets (IDSite, Asset, [Device id], Serial) VALUES (1, 'Guard''s phone', '501', 'SN1'), (1, 'Gate', '502', 'SN2');" &
                                   "INSERT INTO EventTypes (EventType, BaseType, Alert) VALUES ('PANIC', 'PANIC', 1);", Events(
-            "{`eventType`: `PANIC`, `creationTime`: `@`, `site`: {`id`: `9`, `name`: `Main`}, `deviceData`: {`id`: `501`, `sn`: `SN1`, `name`: `Guard's phone`, `gps`: `FIX 20261216 10:15:00.000 -26.1,28.05`}}, " &
+            "{`eventType`: `PANIC`, `creationTime`: `" & Alerted.ToString("yyyy-MM-ddTHH:mm:ss") & "Z`, `receivedByAlarmEventServiceTime`: `" & Alerted.AddSeconds(30).ToString("yyyy-MM-ddTHH:mm:ss") & "Z`, `site`: {`id`: `9`, `name`: `Main`}, `deviceData`: {`id`: `501`, `sn`: `SN1`, `name`: `Guard's phone`, `gps`: `FIX 20261216 10:15:00.000 -26.1,28.05`}}, " &
             "{`eventType`: `ALARM`, `creationTime`: `@`, `site`: {`id`: `9`, `name`: `Main`}, `deviceData`: {`id`: `502`, `sn`: `SN2`, `name`: `Gate`}}, " &
             "{`eventType`: `ALARM`, `creationTime`: `@`, `site`: {`id`: `999`, `name`: `Nowhere`, `companyId`: `C9`}, `deviceData`: {`id`: `777`, `sn`: `SN7`, `name`: `Lost`}}, " &
             "{`eventType`: `ALARM`, `creationTime`: `@`, `site`: {`id`: `S5`, `name`: `Annex`, `companyId`: `C1`}, `deviceData`: {`id`: `505`, `sn`: `SN5`, `name`: `Annex unit`}}"))
@@ -30,6 +31,7 @@ Public Class RoutinesTests
             Assert.Equal("999 Unknown site", Program.Scalar("SELECT group_concat(SiteID || ' ' || Result, '|') FROM Payloads"))
             Assert.Equal("1 Annex S5|2 Annex unit 505 at-SN5", Program.Scalar("SELECT IDClient || ' ' || Site || ' ' || [Site id] || '|' || (SELECT IDSite || ' ' || Asset || ' ' || [Device id] || ' ' || ID FROM Assets WHERE Serial = 'SN5') FROM Sites WHERE [Site id] = 'S5'"))
             Assert.Equal("1", Program.Scalar("SELECT count(*) FROM Alerts"))
+            Assert.Equal("30", Program.Scalar("SELECT strftime('%s', Received) - strftime('%s', Started) FROM Alerts"))
             Assert.Equal("28.05 -26.1 1", Program.Scalar("SELECT Longitude || ' ' || Latitude || ' ' || (PositionDate IS NOT NULL) FROM Assets WHERE IDAsset = 1"))
             Assert.Equal("1", Program.Scalar("SELECT count(*) > 0 FROM Movement WHERE IDAsset = 1 AND Longitude = 28.05 AND Latitude = -26.1"))
         End Using
@@ -39,10 +41,11 @@ Public Class RoutinesTests
     Public Sub AlarmsWithTagsStoreTagReadsAsScans()
         Using Program As New Node(Row & Site & "INSERT INTO Assets (IDSite, Asset, [Device id], Serial) VALUES (1, 'Guard''s phone', '501', 'SN1');", Cloud("events",
             "{`eventType`: `READ`, `creationTime`: `" & Now.AddMinutes(-130).ToString("yyyy-MM-ddTHH:mm:ss") & "Z`, `site`: {`id`: `S1`}, `tagData`: {`rfid`: `04A1`, `name`: `Gate tag`}, `deviceData`: {`id`: `501`, `sn`: `SN1`}}, " &
-            "{`eventType`: `READ`, `creationTime`: `" & Now.AddMinutes(-140).ToString("yyyy-MM-ddTHH:mm:ss") & "Z`, `site`: {`id`: `S1`}, `tagData`: {`rfid`: `04A2`}, `deviceData`: {`id`: `501`, `sn`: `SN1`}}"))
+            "{`eventType`: `READ`, `creationTime`: `" & Now.AddMinutes(-140).ToString("yyyy-MM-ddTHH:mm:ss") & "Z`, `site`: {`id`: `S1`}, `tagData`: {`rfid`: `04A2`}, `deviceData`: {`id`: `501`, `sn`: `SN1`}}, " &
+            "{`eventType`: `TAG_COMPLETED`, `creationTime`: `" & Now.AddMinutes(-150).ToString("yyyy-MM-ddTHH:mm:ss") & "Z`, `site`: {`id`: `S1`}, `tagData`: {`rfid`: `04A3`, `name`: `Back door`}, `deviceData`: {`id`: `501`, `sn`: `SN1`}}"))
             Program.Start("B=1;1;ALARMS")
-            Program.WaitFor("1 04A1 Gate tag|1 04A2 04A2", "SELECT group_concat(IDSite || ' ' || ID || ' ' || TagName, '|') FROM SiteTags")
-            Program.WaitFor("1 1 04A1|1 2 04A2", "SELECT group_concat(IDAsset || ' ' || IDTag || ' ' || TagNumber, '|') FROM Scans WHERE IsAPI = 1")
+            Program.WaitFor("1 04A1 Gate tag|1 04A2 04A2|1 04A3 Back door", "SELECT group_concat(IDSite || ' ' || ID || ' ' || TagName, '|') FROM SiteTags")
+            Program.WaitFor("1 1 04A1|1 2 04A2|1 3 04A3", "SELECT group_concat(IDAsset || ' ' || IDTag || ' ' || TagNumber, '|') FROM Scans WHERE IsAPI = 1")
         End Using
     End Sub
 

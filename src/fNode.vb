@@ -835,7 +835,7 @@ Public Class fNode
                                                     Dim TagScanned As String = Tag("arrived")
                                                     TagScanned = TagScanned.Replace("T", " ")
                                                     TagScanned = TagScanned.Replace("Z", "")
-                                                    TagDate = TagScanned
+                                                    TagDate = DateAdd(DateInterval.Hour, 2, CDate(TagScanned))
                                                 Catch ex As Exception
 
                                                 End Try

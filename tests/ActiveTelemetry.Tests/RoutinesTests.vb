@@ -64,7 +64,7 @@ Public Class RoutinesTests
             Program.Start("B=1;0;PATROLS")
             Program.WaitFor("1 2 2 0 Complete patrol|1 2 0 2 Failed patrol", "SELECT group_concat(IDAsset || ' ' || Required || ' ' || Scanned || ' ' || Missed || ' ' || Status, '|') FROM Patrols")
             Assert.Equal("Gate tag|Back door", Program.Scalar("SELECT group_concat(TagName, '|') FROM SiteTags WHERE IDSite = 1"))
-            Assert.Equal(String.Format("1 1 {0} Scanned|1 2 {1} Scanned|2 1 {2} Not scanned|2 2 {2} Not scanned", Start.AddMinutes(5).ToString("yyyy-MM-dd HH:mm:ss"),
+            Assert.Equal(String.Format("1 1 {0} Scanned|1 2 {1} Scanned|2 1 {2} Not scanned|2 2 {2} Not scanned", Start.AddHours(2).AddMinutes(5).ToString("yyyy-MM-dd HH:mm:ss"),
                 Start.AddHours(2).ToString("yyyy-MM-dd HH:mm:ss"), Start.AddHours(3).ToString("yyyy-MM-dd HH:mm:ss")),
                 Program.Scalar("SELECT group_concat(IDPatrol || ' ' || IDTag || ' ' || ReadStart || ' ' || Status, '|') FROM (SELECT * FROM PatrolTags ORDER BY IDPatrol, IDTag)"))
         End Using

@@ -43,7 +43,7 @@ Public Class fNode
             CallRoutine()
 
         Catch ex As Exception
-
+            Feedback(ex.Message)
         End Try
     End Sub
 

@@ -68,8 +68,8 @@ Public Class fNode
             Dim APIRS As ADODB.Recordset = RecordsetCreator(SQL)
             If APIRS.EOF = False Then
                 Dim IDKey As Double = APIRS.Fields("IDKey").Value
-                Dim ClientCode As String = APIRS.Fields("Client").Value
-                Dim ClientClientCode As String = APIRS.Fields("ClientCode").Value
+                Dim ClientName As String = APIRS.Fields("Client").Value
+                Dim ClientCode As String = APIRS.Fields("ClientCode").Value
 
                 Dim LastAPICall As Date = APIRS.Fields("LastAPICall").Value
                 Dim APIKey As String = APIRS.Fields("APIKey").Value
@@ -81,16 +81,16 @@ Public Class fNode
                 Dim APICall As Date = Now
                 Dim EventTask As Task
                 Select Case Routine
-                    Case "ALARMS" : EventTask = APICallV1Async(ClientClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
-                    Case "PATROLS" : EventTask = PatrolData(ClientClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
-                    Case "SITES" : EventTask = SiteCalls(ClientClientCode, APIKey, SecretKey, IDKey)
-                    Case "DEVICES" : EventTask = DeviceCalls(ClientClientCode, APIKey, SecretKey, IDKey)
-                    Case "ROUTES" : EventTask = RouteCalls(ClientClientCode, APIKey, SecretKey, IDKey)
-                    Case "TAGS" : EventTask = TagCalls(ClientClientCode, APIKey, SecretKey, IDKey)
+                    Case "ALARMS" : EventTask = APICallV1Async(ClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                    Case "PATROLS" : EventTask = PatrolData(ClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                    Case "SITES" : EventTask = SiteCalls(ClientCode, APIKey, SecretKey, IDKey)
+                    Case "DEVICES" : EventTask = DeviceCalls(ClientCode, APIKey, SecretKey, IDKey)
+                    Case "ROUTES" : EventTask = RouteCalls(ClientCode, APIKey, SecretKey, IDKey)
+                    Case "TAGS" : EventTask = TagCalls(ClientCode, APIKey, SecretKey, IDKey)
                     Case "TAKEON"
                         FixTakeonSites()
                         FixTakeonDevices()
-                    Case Else : EventTask = EventData(ClientClientCode, ClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                    Case Else : EventTask = EventData(ClientCode, ClientName, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
                 End Select
             Else
                 ExecuteCommand("Update API SET  TelemetryReady = 1, TelemetryDone = 0 WHERE Batch = " & Batch)
@@ -112,8 +112,8 @@ Public Class fNode
                 Dim APIRS As ADODB.Recordset = RecordsetCreator("Select TOP 1 * FROM API WHERE Batch = " & Batch & " AND  TelemetryReady = 1 ORDER BY IDKey")
                 If APIRS.EOF = False Then
                     Dim IDKey As Double = APIRS.Fields("IDKey").Value
-                    Dim ClientCode As String = APIRS.Fields("Client").Value
-                    Dim ClientClientCode As String = APIRS.Fields("ClientCode").Value
+                    Dim ClientName As String = APIRS.Fields("Client").Value
+                    Dim ClientCode As String = APIRS.Fields("ClientCode").Value
                     Dim LastAPICall As Date = APIRS.Fields("LastAPICall").Value
                     Dim APIKey As String = APIRS.Fields("APIKey").Value
                     Dim SecretKey As String = APIRS.Fields("SecretKey").Value
@@ -122,7 +122,7 @@ Public Class fNode
                     Dim Backlog As Integer = -1
                     If Startup = True Then Backlog = -12
                     Dim APICall As Date = Now
-                    Dim EventTask As Task = APICallV1Async(ClientClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
+                    Dim EventTask As Task = APICallV1Async(ClientCode, LastAPICall, APIKey, SecretKey, IDKey, Backlog)
                 Else
                     ExecuteCommand("Update API SET  TelemetryReady = 1, TelemetryDone = 0 WHERE Batch = " & Batch)
                     Startup = False
@@ -757,14 +757,14 @@ Public Class fNode
                         Dim PatrolID As String = ""
                         Dim TotalTags = 0
                         Dim ScannedTags = 0
-                        Dim IDTotedRoute As Double = 0
+                        Dim IDRoute As Double = 0
                         Try
                             Dim PatrolStart As String = Record("start")
                             Dim PatrolEnd As String = Record("end")
                             PatrolStart = PatrolStart.Replace("T", " ")
                             PatrolStart = PatrolStart.Replace("Z", "")
-                            Dim TestPatrolStart As Date = PatrolStart
-                            TestPatrolStart = DateAdd(DateInterval.Hour, 2, TestPatrolStart)
+                            Dim ThisPatrolStart As Date = PatrolStart
+                            ThisPatrolStart = DateAdd(DateInterval.Hour, 2, ThisPatrolStart)
                             PatrolEnd = PatrolEnd.Replace("T", " ")
                             PatrolEnd = PatrolEnd.Replace("Z", "")
                             Dim ThisPatrolEnd As Date = PatrolEnd
@@ -805,12 +805,12 @@ Public Class fNode
                             Catch ex As Exception
 
                             End Try
-                            IDTotedRoute = RetrieveValue("Routes", "RouteID", "IDRoute", RouteID)
-                            If IDTotedRoute > 0 Then
-                                Dim IDSite As Double = RetrieveValue("Routes", "IDRoute", "IDSite", IDTotedRoute)
+                            IDRoute = RetrieveValue("Routes", "RouteID", "IDRoute", RouteID)
+                            If IDRoute > 0 Then
+                                Dim IDSite As Double = RetrieveValue("Routes", "IDRoute", "IDSite", IDRoute)
                                 Dim IDReportRecipient As Double = RetrieveValue("ReportRecipients", "IDSite", "IDSite", IDSite)
                                 If IDReportRecipient > 0 Then       'Only manage those sites we are reporting
-                                    IDPatrol = RetrieveData("Select IDPatrol FROM Patrols WHERE IDRoute = " & IDTotedRoute & " AND PatrolStart = '" & Format(TestPatrolStart, "yyyy-MM-dd HH:mm:ss") & "'", "IDPatrol", False, False)
+                                    IDPatrol = RetrieveData("Select IDPatrol FROM Patrols WHERE IDRoute = " & IDRoute & " AND PatrolStart = '" & Format(ThisPatrolStart, "yyyy-MM-dd HH:mm:ss") & "'", "IDPatrol", False, False)
                                     If IDPatrol > 0 Then
                                         PatrolCount += 1
                                         ExecuteCommand("Update Patrols SET Required = " & TotalTags & ", Scanned = " & ScannedTags & " WHERE IDPatrol = " & IDPatrol)
@@ -819,7 +819,7 @@ Public Class fNode
                                         Else
                                             For Each Tag As JObject In Tags
                                                 Dim TagName As String = ""
-                                                Dim TagDate As Date = TestPatrolStart
+                                                Dim TagDate As Date = ThisPatrolStart
                                                 Dim Status As String = "Not scanned"
                                                 Try
                                                     TagName = Tag("name")
@@ -1050,17 +1050,17 @@ Public Class fNode
                         Dim SystemAssetID As Double = 0
                         Dim ExtractedClientID As Double = 0
                         Dim TagRFID As String = ""
-                        Dim STagname As String = ""
+                        Dim TagName As String = ""
                         Dim APIDeviceName As String = ""
                         Dim APIDeviceID As String = ""
                         Dim APIDeviceSerial As String = ""
-                        Dim MyID As String = ""
-                        Dim MyGPSRaw As String = ""
                         Dim APISiteID As String = ""
-                        Dim APISiteName As String = ""
+                        Dim MyGPSRaw As String = ""
+                        Dim APICompanyID As String = ""
+                        Dim APICompanyName As String = ""
                         Dim APIClientCode As String = ""
-                        Dim ClientClientCode As String = ""
-                        Dim MyName As String = ""
+                        Dim ClientName As String = ""
+                        Dim APISiteName As String = ""
 
                         Dim RecordCreationDate As Date
                         Dim RecordReceivedDate As Date
@@ -1104,17 +1104,17 @@ Public Class fNode
 
                             End Try
                             Try
-                                If APIClientCode <> "" Then ClientClientCode = RetrieveValue("ImportClientCodes", "client_id", "client_name", APIClientCode)
+                                If APIClientCode <> "" Then ClientName = RetrieveValue("ImportClientCodes", "client_id", "client_name", APIClientCode)
                             Catch ex As Exception
 
                             End Try
                             Try
-                                APISiteID = Packet("site")("companyId")
+                                APICompanyID = Packet("site")("companyId")
                             Catch ex As Exception
 
                             End Try
                             Try
-                                APISiteName = Packet("site")("companyName")
+                                APICompanyName = Packet("site")("companyName")
                             Catch ex As Exception
 
                             End Try
@@ -1139,16 +1139,16 @@ Public Class fNode
 
                             End Try
                             Try
-                                MyID = Packet("site")("id")
+                                APISiteID = Packet("site")("id")
                             Catch ex As Exception
 
                             End Try
                             Try
-                                MyName = Packet("site")("name")
+                                APISiteName = Packet("site")("name")
                             Catch ex As Exception
 
                             End Try
-                            Dim SiteID As Double = 0
+                            Dim IDTag As Double = 0
                             If Packet("tagData") Is Nothing Then
 
                             Else
@@ -1159,7 +1159,7 @@ Public Class fNode
 
                                 End Try
                                 Try
-                                    STagname = Packet("tagData")("name")
+                                    TagName = Packet("tagData")("name")
                                 Catch ex As Exception
 
                                 End Try
@@ -1175,14 +1175,14 @@ Public Class fNode
                                 '!!! Issue retreiving deviceData
                             End Try
 
-                            If TagRFID <> "" Then SiteID = RetrieveValue("SiteTags", "ID", "IDTag", TagRFID)
+                            If TagRFID <> "" Then IDTag = RetrieveValue("SiteTags", "ID", "IDTag", TagRFID)
 
                             Dim LocalSiteID As Double = 0
                             Dim AssetID As Double = 0
 
-                            If MyID <> "" Then LocalSiteID = RetrieveValue("Sites", "[Site id]", "IDSite", MyID)
+                            If APISiteID <> "" Then LocalSiteID = RetrieveValue("Sites", "[Site id]", "IDSite", APISiteID)
                             Try
-                                MyName = Packet("site")("name")
+                                APISiteName = Packet("site")("name")
                             Catch ex As Exception
 
                             End Try
@@ -1201,16 +1201,16 @@ Public Class fNode
 
                             End Try
                             If LocalSiteID = 0 Then
-                                If MyName <> "" Then
-                                    LocalSiteID = RetrieveValue("Sites", "Site", "IDSite", MyName)
+                                If APISiteName <> "" Then
+                                    LocalSiteID = RetrieveValue("Sites", "Site", "IDSite", APISiteName)
                                     If LocalSiteID > 0 Then LocalSiteID = LocalSiteID
 
                                 End If
                             End If
 
                             If LocalSiteID = 0 Then
-                                If MyName <> "" Then
-                                    LocalSiteID = RetrieveValue("Sites", "Site", "IDSite", MyName)
+                                If APISiteName <> "" Then
+                                    LocalSiteID = RetrieveValue("Sites", "Site", "IDSite", APISiteName)
                                     If LocalSiteID > 0 Then LocalSiteID = LocalSiteID
 
                                 End If
@@ -1222,11 +1222,11 @@ Public Class fNode
                             End If
 
                             If LocalSiteID = 0 Then
-                                If APISiteID <> "" Then
-                                    ExtractedClientID = RetrieveValue("Clients", "ID", "IDClient", APISiteID)
+                                If APICompanyID <> "" Then
+                                    ExtractedClientID = RetrieveValue("Clients", "ID", "IDClient", APICompanyID)
                                     If ExtractedClientID > 0 Then
-                                        ExecuteCommand("Insert Into Sites (IDClient, Site, [Site id]) Values (" & ExtractedClientID & ", '" & CleanString(MyName, False, False, False) & "', '" & CleanString(MyID, False, False, False) & "')")
-                                        LocalSiteID = RetrieveValue("Sites", "[Site id]", "IDSite", MyID)
+                                        ExecuteCommand("Insert Into Sites (IDClient, Site, [Site id]) Values (" & ExtractedClientID & ", '" & CleanString(APISiteName, False, False, False) & "', '" & CleanString(APISiteID, False, False, False) & "')")
+                                        LocalSiteID = RetrieveValue("Sites", "[Site id]", "IDSite", APISiteID)
 
                                     End If
                                 End If
@@ -1245,11 +1245,11 @@ Public Class fNode
                             End If
 
                             If AssetID = 0 Then
-                                Feedback("UNKNOWN ASSET " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                Feedback("UNKNOWN ASSET " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                 PayLoad = "Unknown asset"
                             End If
                             If LocalSiteID = 0 Then
-                                Feedback("UNKNOWN SITE " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                Feedback("UNKNOWN SITE " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                 PayLoad = "Unknown site"
                             End If
                             If AssetID > 0 Then
@@ -1288,32 +1288,32 @@ Public Class fNode
                                 End If
 
                                 If EventType = "READ" Or EventType = "TAG_COMPLETED" Then
-                                    If SiteID = 0 Then
-                                        If STagname = "" Then STagname = TagRFID
-                                        ExecuteCommand("Insert Into SiteTags (IDSite, ID, TagName) Values (" & LocalSiteID & ", '" & SqlText(TagRFID) & "', '" & CleanString(STagname, False, False, False) & "')")
-                                        SiteID = RetrieveValue("SiteTags", "ID", "IDTag", TagRFID)
+                                    If IDTag = 0 Then
+                                        If TagName = "" Then TagName = TagRFID
+                                        ExecuteCommand("Insert Into SiteTags (IDSite, ID, TagName) Values (" & LocalSiteID & ", '" & SqlText(TagRFID) & "', '" & CleanString(TagName, False, False, False) & "')")
+                                        IDTag = RetrieveValue("SiteTags", "ID", "IDTag", TagRFID)
                                     End If
-                                    If SiteID > 0 Then
+                                    If IDTag > 0 Then
                                         If DoTags = 1 Then
-                                            Feedback("************** " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
-                                            Dim IDScan As Double = RetrieveData("Select IDScan FROM Scans WHERE IDTag = " & SiteID & " And IDAsset = " & AssetID & " And Scanned = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "' AND IsAPI = 1", "IDScan", False, False)
+                                            Feedback("************** " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                            Dim IDScan As Double = RetrieveData("Select IDScan FROM Scans WHERE IDTag = " & IDTag & " And IDAsset = " & AssetID & " And Scanned = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "' AND IsAPI = 1", "IDScan", False, False)
                                             If IDScan = 0 Then
-                                                ExecuteCommand("Insert Into Scans (IDAsset, IDSite, IDTag, TagNumber, Scanned, IsAPI) Values (" & AssetID & "," & LocalSiteID & "," & SiteID & ",'" & SqlText(TagRFID) & "', '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', 1)")
+                                                ExecuteCommand("Insert Into Scans (IDAsset, IDSite, IDTag, TagNumber, Scanned, IsAPI) Values (" & AssetID & "," & LocalSiteID & "," & IDTag & ",'" & SqlText(TagRFID) & "', '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', 1)")
                                                 PayLoad = "Scan saved"
                                             End If
                                         End If
                                     Else
-                                        Feedback("UNKNOWN TAG " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                        Feedback("UNKNOWN TAG " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                     End If
                                 Else
 
                                     Dim EventRecord As IncidentType = ManageEventType(EventType)
                                     If EventRecord.IDAlertType > 0 Then
-                                        Feedback(APIClientCode & vbTab & "************** " & MyID & " = " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                        Feedback(APIClientCode & vbTab & "************** " & APISiteID & " = " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                         Dim IDAlert As Double = RetrieveData("Select IDAlert FROM Alerts WHERE IsAPI = 1 AND IDAsset IN (Select IDAsset FROM Assets WHERE IDSite = " & LocalSiteID & ") AND IDAlertType = " & EventRecord.IDAlertType & " AND FORMAT(Started, 'yyyy-MM-dd HH:mm') = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm") & "'", "IDAlert", False, False)
                                         If IDAlert = 0 Then
                                             ExecuteCommand("Insert Into Alerts (IDAsset, IDAlertType, Started, Received, APICalled, IsAPI) Values (" & AssetID & ", " & EventRecord.IDAlertType & ", '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', '" & Format(RecordReceivedDate, "yyyy-MM-dd HH:mm:ss") & "', '" & Format(StartedTime, "yyyy-MM-dd HH:mm:ss") & "', 1)")
-                                            Feedback("XXXXXXXXXXXXX " & MyID & " = " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                            Feedback("XXXXXXXXXXXXX " & APISiteID & " = " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                             PayLoad = "Alert saved"
                                         End If
                                     Else
@@ -1322,11 +1322,11 @@ Public Class fNode
                                 End If
                             Else
                                 If AssetID = 0 Then
-                                    Feedback("UNKNOWN ASSET " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                    Feedback("UNKNOWN ASSET " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                     PayLoad = "Unknown asset"
                                 End If
                                 If LocalSiteID = 0 Then
-                                    Feedback("UNKNOWN SITE " & MyName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
+                                    Feedback("UNKNOWN SITE " & APISiteName & " >> " & EventType & " " & Format(RecordCreationDate, "dd/MM/yyyy HH:mm:ss"))
                                     PayLoad = "Unknown site"
                                 End If
                             End If
@@ -1336,15 +1336,15 @@ Public Class fNode
                         End Try
                         If PayLoad.ToUpper.Contains("UNKNOWN") = True Then
                             If PayLoad.ToUpper.Contains("SITE") = True Then
-                                If MyID <> "" Then
-                                    Dim TestPayload As Double = RetrieveData("Select * FROM Payloads WHERE SiteID = '" & SqlText(MyID) & "' AND Result = 'Unknown site'", "IDPayload", False, False)
-                                    If TestPayload = 0 Then ExecuteCommand("Insert Into Payloads (TenantID, Tenant, ClientID, Client, SiteID, Site, AssetID, Serial, Asset, Raw, Result) Values ('" & ClientCode & "', '" & CleanString(ClientClientCode, False, False, False) & "', '" & CleanString(APISiteID, False, False, False) & "','" & CleanString(APISiteName, False, False, False) & "', '" & CleanString(MyID, False, False, False) & "','" & CleanString(MyName, False, False, False) & "','" & CleanString(APIDeviceID, False, False, False) & "','" & CleanString(APIDeviceSerial, False, False, False) & "','" & CleanString(APIDeviceName, False, False, False) & "','" & CleanString(PacketRaw, False, False, False) & "','" & CleanString(PayLoad, False, False, False) & "')")
+                                If APISiteID <> "" Then
+                                    Dim IDPayload As Double = RetrieveData("Select * FROM Payloads WHERE SiteID = '" & SqlText(APISiteID) & "' AND Result = 'Unknown site'", "IDPayload", False, False)
+                                    If IDPayload = 0 Then ExecuteCommand("Insert Into Payloads (TenantID, Tenant, ClientID, Client, SiteID, Site, AssetID, Serial, Asset, Raw, Result) Values ('" & ClientCode & "', '" & CleanString(ClientName, False, False, False) & "', '" & CleanString(APICompanyID, False, False, False) & "','" & CleanString(APICompanyName, False, False, False) & "', '" & CleanString(APISiteID, False, False, False) & "','" & CleanString(APISiteName, False, False, False) & "','" & CleanString(APIDeviceID, False, False, False) & "','" & CleanString(APIDeviceSerial, False, False, False) & "','" & CleanString(APIDeviceName, False, False, False) & "','" & CleanString(PacketRaw, False, False, False) & "','" & CleanString(PayLoad, False, False, False) & "')")
                                 End If
                             End If
                             If PayLoad.ToUpper.Contains("ASSET") = True Then
-                                If MyID <> "" Then
-                                    Dim TestPayload As Double = RetrieveData("Select * FROM Payloads WHERE SiteID = '" & SqlText(MyID) & "' AND Result = 'Unknown asset'", "IDPayload", False, False)
-                                    If TestPayload = 0 Then ExecuteCommand("Insert Into Payloads (TenantID, Tenant, ClientID, Client, SiteID, Site, AssetID, Serial, Asset, Raw, Result) Values ('" & ClientCode & "', '" & CleanString(ClientClientCode, False, False, False) & "', '" & CleanString(APISiteID, False, False, False) & "','" & CleanString(APISiteName, False, False, False) & "', '" & CleanString(MyID, False, False, False) & "','" & CleanString(MyName, False, False, False) & "','" & CleanString(APIDeviceID, False, False, False) & "','" & CleanString(APIDeviceSerial, False, False, False) & "','" & CleanString(APIDeviceName, False, False, False) & "','" & CleanString(PacketRaw, False, False, False) & "','" & CleanString(PayLoad, False, False, False) & "')")
+                                If APISiteID <> "" Then
+                                    Dim IDPayload As Double = RetrieveData("Select * FROM Payloads WHERE SiteID = '" & SqlText(APISiteID) & "' AND Result = 'Unknown asset'", "IDPayload", False, False)
+                                    If IDPayload = 0 Then ExecuteCommand("Insert Into Payloads (TenantID, Tenant, ClientID, Client, SiteID, Site, AssetID, Serial, Asset, Raw, Result) Values ('" & ClientCode & "', '" & CleanString(ClientName, False, False, False) & "', '" & CleanString(APICompanyID, False, False, False) & "','" & CleanString(APICompanyName, False, False, False) & "', '" & CleanString(APISiteID, False, False, False) & "','" & CleanString(APISiteName, False, False, False) & "','" & CleanString(APIDeviceID, False, False, False) & "','" & CleanString(APIDeviceSerial, False, False, False) & "','" & CleanString(APIDeviceName, False, False, False) & "','" & CleanString(PacketRaw, False, False, False) & "','" & CleanString(PayLoad, False, False, False) & "')")
                                 End If
                             End If
                         End If
@@ -1454,19 +1454,19 @@ Public Class fNode
                         Dim APIDeviceID As String = ""
                         Dim APIDeviceSerial As String = ""
                         Dim APIPhoneNo As String = ""
-                        Dim APISiteDeviceID As String = ""
+                        Dim APISiteID As String = ""
                         Dim APISiteDeviceParentID As String = ""
                         Dim APICompanyID As String = ""
                         Dim APICompanyName As String = ""
                         Dim APIClientCode As String = ""
-                        Dim ClientClientCode As String = ""
+                        Dim ClientName As String = ""
                         Dim APISiteName As String = ""
                         Dim APIEventID As String = ""
-                        Dim MyX As String = "0"
-                        Dim MyY As String = "0"
+                        Dim APILongitude As String = "0"
+                        Dim APILatitude As String = "0"
                         Dim ReadStart As String = ""
                         Dim APIBattery As String = ""
-                        Dim APICloned As String = ""
+                        Dim APISignal As String = ""
                         Dim RecordCreationDate As Date
                         Dim RecordReceivedDate As Date
                         Dim EventType As String
@@ -1509,7 +1509,7 @@ Public Class fNode
 
                             End Try
                             Try
-                                If APIClientCode <> "" Then ClientClientCode = RetrieveValue("ImportClientCodes", "client_id", "client_name", APIClientCode)
+                                If APIClientCode <> "" Then ClientName = RetrieveValue("ImportClientCodes", "client_id", "client_name", APIClientCode)
                             Catch ex As Exception
 
                             End Try
@@ -1534,7 +1534,7 @@ Public Class fNode
 
                             End Try
                             Try
-                                APICloned = Packet("deviceData")("CSQ")
+                                APISignal = Packet("deviceData")("CSQ")
                             Catch ex As Exception
 
                             End Try
@@ -1549,17 +1549,17 @@ Public Class fNode
 
                             End Try
                             Try
-                                MyX = Packet("mapLon")
+                                APILongitude = Packet("mapLon")
                             Catch ex As Exception
                                 Debug.Print(ex.Message)
                             End Try
                             Try
-                                MyY = Packet("mapLat")
+                                APILatitude = Packet("mapLat")
                             Catch ex As Exception
                                 Debug.Print(ex.Message)
                             End Try
                             Try
-                                APISiteDeviceID = Packet("site")("id")
+                                APISiteID = Packet("site")("id")
                             Catch ex As Exception
 
                             End Try
@@ -1585,12 +1585,12 @@ Public Class fNode
                             End Try
 
                             Dim SiteID As Double = 0
-                            If APISiteDeviceID = "" Then APISiteDeviceID = 0
+                            If APISiteID = "" Then APISiteID = 0
                             If APIDeviceID = "" Then APIDeviceID = 0
 
                             If Debugger.IsAttached = True Then Feedback("-----> " & Format(StartRecord, "dd/MM/yyyy HH:mm:ss") & " = " & EventType.ToUpper)
                             If ReadStart = "" Then ReadStart = Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss")
-                            Dim ConnectUser As String = "0.0"
+                            Dim BatteryVoltage As String = "0.0"
                             Dim Signal As Integer = 0
                             Dim SignalDescription As String = ""
                             Dim SignalQuality As String = ""
@@ -1601,14 +1601,14 @@ Public Class fNode
                             Dim FailSiteID As Integer = 0
                             Dim FailClientSiteID As Integer = 0
                             Try
-                                ConnectUser = APIBattery.Replace("mV", "")
+                                BatteryVoltage = APIBattery.Replace("mV", "")
                             Catch ex As Exception
 
                             End Try
-                            If ConnectUser = "" Then ConnectUser = "0.0"
+                            If BatteryVoltage = "" Then BatteryVoltage = "0.0"
                             Try
-                                If APICloned.Contains(",") = True Then
-                                    Dim SignalStrengthArray() As String = APICloned.Split(",")
+                                If APISignal.Contains(",") = True Then
+                                    Dim SignalStrengthArray() As String = APISignal.Split(",")
                                     Dim SignalStrength1 As String = SignalStrengthArray(0)
                                     Dim SignalStrength2 As String = SignalStrengthArray(1)
                                     SignalQuality = SignalStrengthArray(1)
@@ -1626,7 +1626,7 @@ Public Class fNode
                                     Case Is = "TEST"
                                         Dim IDProperty As Double = RetrieveData("Select IDProperty FROM AssetProperties WHERE IDAsset = " & IDAsset & " AND Registered = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "' AND EventType = '" & EventType & "'", "IDProperty", False, False)
                                         If IDProperty = 0 Then
-                                            ExecuteCommand("Insert Into AssetProperties (IDAsset, Registered, BatteryVoltage, Signal, SignalQuality, VoiceQuality, EventType) Values (" & IDAsset & ", '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', " & SqlNumber(ConnectUser) & ", " & Signal & ", '" & SqlText(SignalDescription) & "', '" & SqlText(SignalQuality) & "', '" & EventType & "')")
+                                            ExecuteCommand("Insert Into AssetProperties (IDAsset, Registered, BatteryVoltage, Signal, SignalQuality, VoiceQuality, EventType) Values (" & IDAsset & ", '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', " & SqlNumber(BatteryVoltage) & ", " & Signal & ", '" & SqlText(SignalDescription) & "', '" & SqlText(SignalQuality) & "', '" & EventType & "')")
                                         End If
                                     Case Is = "ACC_CHARGING"
                                         Dim IDProperty As Double = RetrieveData("Select IDProperty FROM AssetProperties WHERE IDAsset = " & IDAsset & " AND Registered = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "' AND EventType = '" & EventType & "'", "IDProperty", False, False)
@@ -1671,11 +1671,11 @@ Public Class fNode
                                     Case Else
                                         EventType = EventType
                                 End Select
-                                If MyX Is Nothing Then MyX = "0"
-                                If MyX <> "0" Then
+                                If APILongitude Is Nothing Then APILongitude = "0"
+                                If APILongitude <> "0" Then
                                     Dim IDMovement As Double = RetrieveValue("Movement", "Legacy", "IDMovement", APIEventID)
                                     If IDMovement = 0 Then
-                                        ExecuteCommand("Insert Into Movement (IDAsset, Moved, GPSDate, Longitude, Latitude, Legacy) Values (" & IDAsset & ", '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', " & SqlNumber(MyX) & ", " & SqlNumber(MyY) & ", '" & SqlText(APIEventID) & "')")
+                                        ExecuteCommand("Insert Into Movement (IDAsset, Moved, GPSDate, Longitude, Latitude, Legacy) Values (" & IDAsset & ", '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "', " & SqlNumber(APILongitude) & ", " & SqlNumber(APILatitude) & ", '" & SqlText(APIEventID) & "')")
                                         ExecuteCommand("UPDATE Assets SET Longitude = AssetMovement.Longitude, Latitude = AssetMovement.Latitude, PositionDate = AssetMovement.GPSDate FROM Assets INNER JOIN AssetMovement ON Assets.IDAsset = AssetMovement.IDAsset WHERE (AssetMovement.Longitude > 0) AND Assets.IDAsset = " & IDAsset)
                                     End If
                                 End If

@@ -3,7 +3,7 @@ Imports System.Text
 Imports ADODB
 
 Module FunctionBAS
-    Private MF As SiloService.SiloFunctions 'Objects
+    Private Silo As SiloService.SiloFunctions 'Objects
     Public LastPage As String = ""
     Public RequestedPage As String = "Login" 'Class level variables
     Public IDPerson As Double = 2
@@ -12,7 +12,7 @@ Module FunctionBAS
     Function ConnectServer() As Boolean 'Do not change this
         Dim bDone As Boolean = False
         Try
-            MF = New SiloService.SiloFunctions
+            Silo = New SiloService.SiloFunctions
             bDone = True
         Catch ex As Exception
             Debug.Print(ex.Message)
@@ -25,8 +25,8 @@ Module FunctionBAS
         Dim Original As String = SQL
         Try
             SQL = EncryptTripleDES(SQL, My.Settings.EncryptionKey) 'Every message to the server must be encrypted.
-            MF.Timeout = 600000 'Ten minutes, there is a large query out there.
-            sFinal = MF.FetchRecords(SQL) 'Send this string to the server... It is a reference to a silo service
+            Silo.Timeout = 600000 'Ten minutes, there is a large query out there.
+            sFinal = Silo.FetchRecords(SQL) 'Send this string to the server... It is a reference to a silo service
             If sFinal = "" Then
                 Return rsA 'If you get a blank string back, then exit.
             End If
@@ -81,7 +81,7 @@ Module FunctionBAS
         Try
             SQL = SQL.Replace("NaN", "0") 'Make sure NaN is not in the SQL statement
             SQL = EncryptTripleDES(SQL, My.Settings.EncryptionKey) 'Encrypt the sql statement to send
-            Dim sResult As String = MF.ExecuteCommand(SQL) 'Send the command to the server
+            Dim sResult As String = Silo.ExecuteCommand(SQL) 'Send the command to the server
             sResult = DecryptTripleDES(sResult, My.Settings.EncryptionKey) 'The server will encrypt the data that it replies back to us
             sResponse = sResult 'The server sends back OK or NOT OK
             If sResult <> "OK" Then

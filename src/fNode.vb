@@ -35,10 +35,8 @@ Public Class fNode
         End Try
 
         Try
-            Dim TagStatus As String = Routine
-
-            Me.Text = "ActiveTrack|Telemetry engine " & Batch & " (" & TagStatus & ")"
-            Me.lTitle.Text = "ActiveTrack|Telemetry engine " & Batch & " (" & TagStatus & ")"
+            Me.Text = "ActiveTrack|Telemetry engine " & Batch & " (" & Routine & ")"
+            Me.lTitle.Text = "ActiveTrack|Telemetry engine " & Batch & " (" & Routine & ")"
             Me.WindowState = FormWindowState.Minimized
             CallRoutine()
 
@@ -59,8 +57,7 @@ Public Class fNode
     End Sub
     Private Sub CallRoutine()
 
-        Dim Test As Boolean = ConnectServer()
-        If Test = False Then Exit Sub
+        If ConnectServer() = False Then Exit Sub
 
         Dim DoneDev As Double = RetrieveValue("API", "Done", "IDKey", 1)
         If DoneDev = 0 Then
@@ -378,7 +375,6 @@ Public Class fNode
                 Dim PacketCount As Integer = 0
                 For Each Packet As JObject In Data
                     Try
-                        Dim ClientClientCode = ClientCode
                         Dim StoreClientCode = ""
                         Dim StoreClient = ""
                         Dim SiteCode = ""
@@ -442,7 +438,7 @@ Public Class fNode
                             If IDSite = 0 Then      'New site
                                 Dim IDClient As Double = RetrieveValue("Clients", "ID", "IDClient", StoreClientCode)
                                 If IDClient = 0 Then            'New client
-                                    Dim IDTenant As Double = RetrieveValue("Tenants", "ID", "IDTenant", ClientClientCode)
+                                    Dim IDTenant As Double = RetrieveValue("Tenants", "ID", "IDTenant", ClientCode)
                                     If IDTenant > 0 Then
                                         ExecuteCommand("Insert Into Clients (IDTenant, Client, ID) Values (" & IDTenant & ", '" & CleanString(StoreClient, False, False, False) & "', '" & SqlText(StoreClientCode) & "')")
                                         IDClient = RetrieveValue("Clients", "ID", "IDClient", StoreClientCode)
@@ -528,8 +524,7 @@ Public Class fNode
                 Dim Data As JArray = JArray.Parse(ApiReceived)
                 Dim DataCount As Integer = Data.Count
                 Dim PacketCount As Integer = 0
-                For Each RequestItem As JObject In Data
-                    Dim ThisRequest As JObject = RequestItem
+                For Each ThisRequest As JObject In Data
                     Dim ThisSite As String = ThisRequest("siteId").ToString
                     Dim AssetID As String = ThisRequest("id").ToString
                     Dim AssetName As String = ThisRequest("name").ToString
@@ -1621,8 +1616,7 @@ Public Class fNode
                             End Try
                             Dim IDAsset As Double = RetrieveData("Select IDAsset FROM Assets  WHERE Serial = '" & CleanString(APIDeviceSerial, False, False, False) & "' OR [Device id] = '" & SqlText(APIDeviceID) & "'", "IDAsset", False, False)
                             If IDAsset > 0 Then
-                                Dim EventTypeName As String = EventType.ToUpper
-                                Select Case EventTypeName
+                                Select Case EventType.ToUpper
                                     Case Is = "TEST"
                                         Dim IDProperty As Double = RetrieveData("Select IDProperty FROM AssetProperties WHERE IDAsset = " & IDAsset & " AND Registered = '" & Format(RecordCreationDate, "yyyy-MM-dd HH:mm:ss") & "' AND EventType = '" & EventType & "'", "IDProperty", False, False)
                                         If IDProperty = 0 Then
